@@ -108,9 +108,9 @@ Public Module Miscelaneas
             ' Semicolons become commas so either separator reads alike.
             Dim lida As New System.IO.StreamReader(Importar.FileName) : Dim tx As String = lida.ReadToEnd.Replace(";", ",") : lida.Close()
             If RD Then
-                ' Splitting on CR leaves each CRLF's LF at the start of the next piece; the trim
-                ' below removes it.
-                Dim txt2 = tx.Split(vbCr(0))
+                ' Splitting on CR leaves each CRLF's LF at the start of the next piece; pieces are
+                ' compared trimmed, as they are returned.
+                Dim txt2 = tx.Split(vbCr(0)).Select(Function(l) l.TrimEnd.TrimStart)
                 Dim fnl As New List(Of String)
                 For Each st In txt2
                     Dim b As Boolean = False
