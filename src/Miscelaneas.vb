@@ -37,7 +37,11 @@ Public Module Miscelaneas
             Next
 
             W.CurrentWorksheet.RecalculateColumns()
-            W.SaveAs(Salvara.FileName)
+            Try
+                W.SaveAs(Salvara.FileName)
+            Catch ex As Exception
+                MsgBox(String.Format("Erro ao salvar: {0}", ex.Message))
+            End Try
         End If
     End Sub
     Public Function SalvarCSV(SeguidoresLst As ListView, Optional cabeçalho As Boolean = False, Optional Join As Boolean = False) As Boolean
@@ -48,7 +52,7 @@ Public Module Miscelaneas
                 Dim Linha As String = ""
                 If cabeçalho Then
                     ' Newlines become spaces so a header stays on one line.
-                    For Each coluna In SeguidoresLst.Columns : Linha += coluna.text.replace(vbNewLine, " ") + "," : Next
+                    For Each coluna In SeguidoresLst.Columns : Linha += CampoCSV(coluna.text.replace(vbNewLine, " ")) + "," : Next
                     If Linha.EndsWith(",") Then Linha = Linha.Remove(Linha.Length - 1)
                     SB.Append(Linha) : SB.AppendLine()
                 End If
@@ -57,7 +61,7 @@ Public Module Miscelaneas
                     Linha = ""
                     For Each col In item.SubItems
                         ' Whitespace-only cells become empty fields.
-                        If col.text.trim = String.Empty Then : Linha += "," : Else : Linha += col.text.replace(vbNewLine, " ") + "," : End If
+                        If col.text.trim = String.Empty Then : Linha += "," : Else : Linha += CampoCSV(col.text.replace(vbNewLine, " ")) + "," : End If
                     Next
                     If Linha.EndsWith(",") Then Linha = Linha.Remove(Linha.Length - 1)
                     SB.Append(Linha) : SB.AppendLine()
@@ -84,12 +88,21 @@ Public Module Miscelaneas
         Dim Salvara As New SaveFileDialog
         Salvara.Filter = "*.txt;*.csv|*.txt;*.csv"
         If Salvara.ShowDialog = DialogResult.OK Then
-            Dim st As New System.IO.StreamWriter(Salvara.FileName)
-            ' TrimEnd drops the final line break.
-            st.Write(SB.ToString.TrimEnd)
-            st.Close() : st.Dispose()
+            Try
+                Dim st As New System.IO.StreamWriter(Salvara.FileName)
+                ' TrimEnd drops the final line break.
+                st.Write(SB.ToString.TrimEnd)
+                st.Close() : st.Dispose()
+            Catch ex As Exception
+                MsgBox(String.Format("Erro ao salvar: {0}", ex.Message))
+            End Try
         End If
     End Sub
+    ' A field with a comma, quote or line break goes in quotes, its quotes doubled.
+    Private Function CampoCSV(Texto As String) As String
+        If Texto.IndexOfAny({","c, """"c, vbCr(0), vbLf(0)}) < 0 Then Return Texto
+        Return """" & Texto.Replace("""", """""") & """"
+    End Function
     Public Function ImportarArquivos(Optional Filtro As String = "CSV ou TXT|*.csv;*.txt", Optional RemoverDuplicados As Boolean = False) As String()
         RD = RemoverDuplicados : Filtros = Filtro
         ' Reset so a cancelled dialog returns nothing from an earlier import.
@@ -105,28 +118,31 @@ Public Module Miscelaneas
     Private Sub ImportarCSVT()
         Dim Importar As New OpenFileDialog With {.Filter = Filtros}, strg As New List(Of String)
         If Importar.ShowDialog = DialogResult.OK Then
-            ' Semicolons become commas so either separator reads alike.
-            Dim lida As New System.IO.StreamReader(Importar.FileName) : Dim tx As String = lida.ReadToEnd.Replace(";", ",") : lida.Close()
-            If RD Then
-                ' Splitting on CR leaves each CRLF's LF at the start of the next piece; pieces are
-                ' compared trimmed, as they are returned.
-                Dim txt2 = tx.Split(vbCr(0)).Select(Function(l) l.TrimEnd.TrimStart)
-                Dim fnl As New List(Of String)
-                For Each st In txt2
-                    Dim b As Boolean = False
-                    Try
-                        For Each s In fnl
-                            If s = st Then b = True
-                        Next
-                    Catch
-                    End Try
-                    If Not b Then fnl.Add(st)
-                Next
-                Import = fnl.ToArray
-            Else : Import = tx.Split(vbCr(0)) : End If
+            Try
+                ' Semicolons become commas so either separator reads alike.
+                Dim lida As New System.IO.StreamReader(Importar.FileName) : Dim tx As String = lida.ReadToEnd.Replace(";", ",") : lida.Close()
+                If RD Then
+                    ' Lines may end in CRLF, CR or LF; pieces are compared trimmed, as they are returned.
+                    Dim txt2 = tx.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None).Select(Function(l) l.TrimEnd.TrimStart)
+                    Dim fnl As New List(Of String)
+                    For Each st In txt2
+                        Dim b As Boolean = False
+                        Try
+                            For Each s In fnl
+                                If s = st Then b = True
+                            Next
+                        Catch
+                        End Try
+                        If Not b Then fnl.Add(st)
+                    Next
+                    Import = fnl.ToArray
+                Else : Import = tx.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None) : End If
 
-            Dim i As Integer = 0
-            For Each St In Import : Import(i) = St.TrimEnd.TrimStart : i += 1 : Next
+                Dim i As Integer = 0
+                For Each St In Import : Import(i) = St.TrimEnd.TrimStart : i += 1 : Next
+            Catch ex As Exception
+                MsgBox(String.Format("Erro ao importar: {0}", ex.Message))
+            End Try
         End If
     End Sub
 End Module
