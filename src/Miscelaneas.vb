@@ -116,7 +116,7 @@ Public Module Miscelaneas
         Return Import
     End Function
     Private Sub ImportarCSVT()
-        Dim Importar As New OpenFileDialog With {.Filter = Filtros}, strg As New List(Of String)
+        Dim Importar As New OpenFileDialog With {.Filter = Filtros}
         If Importar.ShowDialog = DialogResult.OK Then
             Try
                 ' Semicolons become commas so either separator reads alike.
