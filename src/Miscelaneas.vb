@@ -29,8 +29,8 @@ Public Module Miscelaneas
             If Not Salvara.FileName.ToLower.EndsWith(".xlsx") Then Salvara.FileName &= ".Xlsx"
             ' The workbook name is the file name without its folder.
             Dim W As New Workbook(Salvara.FileName.Split("\"c).Last, "Pasta1")
-            For Each imt As ListViewItem In SLst.Items
-                For Each st In imt.SubItems
+            For Each item As ListViewItem In SLst.Items
+                For Each st In item.SubItems
                     W.CurrentWorksheet.AddNextCell(st.text)
                 Next
                 W.CurrentWorksheet.GoToNextRow()
@@ -123,9 +123,9 @@ Public Module Miscelaneas
                 Dim lida As New System.IO.StreamReader(Importar.FileName) : Dim tx As String = lida.ReadToEnd.Replace(";", ",") : lida.Close()
                 If RD Then
                     ' Lines may end in CRLF, CR or LF; pieces are compared trimmed, as they are returned.
-                    Dim txt2 = tx.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None).Select(Function(l) l.TrimEnd.TrimStart)
+                    Dim Linhas = tx.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None).Select(Function(l) l.TrimEnd.TrimStart)
                     Dim fnl As New List(Of String)
-                    For Each st In txt2
+                    For Each st In Linhas
                         Dim b As Boolean = False
                         Try
                             For Each s In fnl
